@@ -1743,13 +1743,13 @@ Partial Public Class UCActPayVisa1
             Const conAcmNo2 = "acmNo2"
             Const conAcvNo2 = "acvNo2"
             Const conAcpPayNo As String = "acpPayNo"
-            Const conAcvSubNo As String = "acvSubNo"
+            Const conAcvSubNo1 As String = "acvSubNo1"
             Dim objLB1, objLB2 As Label
             objLB1 = CType(DataGrid2.Items(intDGIndexNo).FindControl("LBdgAcvNo"), Label)
             Dim strAry1() As String = objLB1.ToolTip.Split(":")
             objLB2 = CType(objDL1.Items(intDLIndexNo).FindControl("LBdlNo"), Label)
             Dim strAry2() As String = objLB2.ToolTip.Split(":")
-            ' This filter uses the control's acpPayNo and compares acvSubNo with the third part of
+            ' This filter uses the control's acpPayNo and compares acvSubNo1 with the third part of
             ' LBdlNo.
             Dim strFilterStr As String
             strFilterStr = " " & conAcmYear & " = " & strAry1(0) & " And  " & _
@@ -1760,7 +1760,7 @@ Partial Public Class UCActPayVisa1
                                             conAcmNo2 & " =" & strAry1(5) & " And  " & _
                                             conAcvNo2 & " =" & strAry1(6) & " And  " & _
                                             conAcpPayNo & " = " & Me.intCtrlAcpPayNo & " And " & _
-                                            conAcvSubNo & " =  " & strAry2(2)
+                                            conAcvSubNo1 & " =  " & strAry2(2)
             objList2DT.DefaultView.RowFilter = strFilterStr
             If objList2DT.DefaultView.Count > 0 Then
                 ' Only the first matching GBA row is removed. Deleting through the view removes a
@@ -2249,11 +2249,13 @@ Partial Public Class UCActPayVisa1
                             objDr.Item("acmNo2") = strAry(5)
                             objDr.Item("acvNo2") = strAry(6)
                             ' acpPayYear is the control's year and acpPayNo the control's payment
-                            ' number, not values from the row key. acvSubNo is the third part of
-                            ' LBdlNo.
+                            ' number. acpPayNo1 is the control's, as in SaveList1Data, and acvSubNo1
+                            ' is the third part of LBdlNo, so the row matches its detail row.
                             objDr.Item("acpPayYear") = intCtrlDefYear
                             objDr.Item("acpPayNo") = intCtrlAcpPayNo
-                            objDr.Item("acvSubNo") = CType(objDL1.Items(intDList1).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
+                            objDr.Item("acvSubNo") = strAry(9)
+                            objDr.Item("acpPayNo1") = intCtrlAcpPayNo1
+                            objDr.Item("acvSubNo1") = CType(objDL1.Items(intDList1).FindControl("LBdlNo"), Label).ToolTip.Split(":")(2)
 
                             objList2DT.Rows.Add(objDr)
 
@@ -2591,8 +2593,8 @@ Partial Public Class UCActPayVisa1
             ' Every detail and GBA row for the control's current record keys is removed, not just
             ' the rows on screen.
             DB.OffSet.DAT.DML.DeleteActPayVisa1Data(intCtrlDefYear, intCtrlAcmNo, intCtrlAcpPayYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
-            ' The GBA delete takes the control's year in the pay-year position and acmNo1 twice.
-            DB.OffSet.DAT.DML.DeleteActPayVisa1GBAData(intCtrlDefYear, intCtrlAcmNo, intCtrlDefYear, intCtrlAcpPayNo, intCtrlAcmNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
+            ' The GBA delete takes the control's year in the pay-year position.
+            DB.OffSet.DAT.DML.DeleteActPayVisa1GBAData(intCtrlDefYear, intCtrlAcmNo, intCtrlDefYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
 
             If bolConnFlag Then parTrans.Commit()
             Return "Y"
