@@ -252,6 +252,9 @@ Partial Public Class UCActPayVisa1
         strCheckFlag = CheckAllInputData(parTrans)
 
         If strCheckFlag = "OK" Then
+            ' The check ticks the close box of a line whose total is exact, so the details are
+            ' read again before writing.
+            SaveList1Data()
             If strCtrlWorkStatus = "add" Then
                 If UpdateAddData(ParSqlTrans:=parTrans) = "Y" Then
                     BtnSaveStatus()
