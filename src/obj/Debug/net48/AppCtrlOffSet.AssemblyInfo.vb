@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("AppCtrlOffSet"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+bad8826ae0fd7a79b0ed49000fbcfd8f5f5cb360"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+1908e5c00641bbe9e2c537dfb46fa93812d2717a"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("AppCtrlOffSet"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("AppCtrlOffSet"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
