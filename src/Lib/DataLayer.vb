@@ -235,9 +235,7 @@ Namespace Global.DB.OffSet.DAT
         ''' </summary>
         Public Shared Function DeleteActPayVisa1Data(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, ByVal parAcmNo1 As Integer, _
                                                      Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing) As Integer
-            Return BaseSql.DAT.DBFun.ExecSql("DELETE FROM ActPayVisa1 WHERE acmYear = @acmYear AND acmNo = @acmNo AND acpPayYear = @acpPayYear AND acpPayNo = @acpPayNo AND acpPayNo1 = @acpPayNo1 AND acmNo1 = @acmNo1", _
-                                             parSqlCm, parTrans, parSqlCn, "@acmYear", parAcmYear, "@acmNo", parAcmNo, "@acpPayYear", parAcpPayYear, "@acpPayNo", parAcpPayNo, _
-                                             "@acpPayNo1", parAcpPayNo1, "@acmNo1", parAcmNo1)
+            Return DeleteRows("ActPayVisa1", parAcmYear, parAcmNo, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parAcmNo1, parSqlCm, parTrans, parSqlCn)
         End Function
 
         ''' <summary>
@@ -245,7 +243,12 @@ Namespace Global.DB.OffSet.DAT
         ''' </summary>
         Public Shared Function DeleteActPayVisa1GBAData(ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, ByVal parAcmNo1 As Integer, _
                                                         Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing) As Integer
-            Return BaseSql.DAT.DBFun.ExecSql("DELETE FROM ActPayVisa1GBA WHERE acmYear = @acmYear AND acmNo = @acmNo AND acpPayYear = @acpPayYear AND acpPayNo = @acpPayNo AND acpPayNo1 = @acpPayNo1 AND acmNo1 = @acmNo1", _
+            Return DeleteRows("ActPayVisa1GBA", parAcmYear, parAcmNo, parAcpPayYear, parAcpPayNo, parAcpPayNo1, parAcmNo1, parSqlCm, parTrans, parSqlCn)
+        End Function
+
+        Private Shared Function DeleteRows(ByVal parTable As String, ByVal parAcmYear As Integer, ByVal parAcmNo As Integer, ByVal parAcpPayYear As Integer, ByVal parAcpPayNo As Integer, ByVal parAcpPayNo1 As Integer, ByVal parAcmNo1 As Integer, _
+                                           ByVal parSqlCm As SqlCommand, ByVal parTrans As SqlTransaction, ByVal parSqlCn As SqlConnection) As Integer
+            Return BaseSql.DAT.DBFun.ExecSql("DELETE FROM " & parTable & " WHERE acmYear = @acmYear AND acmNo = @acmNo AND acpPayYear = @acpPayYear AND acpPayNo = @acpPayNo AND acpPayNo1 = @acpPayNo1 AND acmNo1 = @acmNo1", _
                                              parSqlCm, parTrans, parSqlCn, "@acmYear", parAcmYear, "@acmNo", parAcmNo, "@acpPayYear", parAcpPayYear, "@acpPayNo", parAcpPayNo, _
                                              "@acpPayNo1", parAcpPayNo1, "@acmNo1", parAcmNo1)
         End Function
