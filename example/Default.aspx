@@ -30,7 +30,7 @@
     </p>
     <p>沖銷總額<asp:Label ID="LBTotal" runat="server" /></p>
     <p>日期註記<asp:TextBox ID="TBDateMemo" runat="server" /> 簽證列<asp:Label ID="LBDataNo" runat="server" /></p>
-    <p><asp:Label ID="LBMsg" runat="server" ForeColor="Red" /></p>
+    <p><asp:Label ID="LBMsg" runat="server" ForeColor="Red" EnableViewState="false" /></p>
 </form>
 </body>
 </html>

@@ -8,7 +8,7 @@ RUN_DIR=${RUN_DIR:-/tmp/appctrloffset}
 PGPORT=${PGPORT:-55432}
 SQLSERVER_PORT=${SQLSERVER_PORT:-14330}
 PGBIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -n 1)
-PSQL="psql -q -X -v ON_ERROR_STOP=1 -h 127.0.0.1 -p $PGPORT -U postgres"
+PSQL="env PGOPTIONS=-cclient_min_messages=warning psql -q -X -v ON_ERROR_STOP=1 -h 127.0.0.1 -p $PGPORT -U postgres"
 
 mkdir -p "$RUN_DIR"
 chmod 755 "$RUN_DIR"
