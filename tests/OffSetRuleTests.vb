@@ -80,6 +80,18 @@ Public Class OffSetRuleTests
     End Sub
 
     <Fact>
+    Public Sub BtnGBA_RemovesOnlyTheGbaRowOfItsOwnDetailRow()
+        Const conSplit As String = conRow2 & "DataList1$ctl01$"
+        Dim objPage As WebPage = WebPage.Open().Post("BtnAdd").Post(conRow2 & "BtnSplit").Post(conDetail2 & "BtnGBA")
+
+        ' A GBA row with no plan chosen is dropped at the next postback, so each gets one first.
+        objPage.Post(conSplit & "BtnGBA", conDetail2 & "DataList2$ctl00$DDLdl2Plan", "115:P01")
+        objPage.Post(conSplit & "BtnGBA", conSplit & "DataList2$ctl00$DDLdl2Plan", "115:P01")
+        Assert.False(objPage.Has(conSplit & "DataList2$ctl00$DDLdl2Plan"))
+        Assert.True(objPage.Has(conDetail2 & "DataList2$ctl00$DDLdl2Plan"))
+    End Sub
+
+    <Fact>
     Public Sub SetBtnStatusByVisaMoneyLeft_TurnsOffAddWhenNothingIsLeftAndDeleteAfterAVoucher()
         ' Record 3's one line is used up by an offset with voucher V001 (seed).
         Dim objPage As WebPage = WebPage.Open().Post(Nothing, "TBAcmNo", "3", "TBAcmNoPrv", "3", "TBWordNum", "W003")
