@@ -24,17 +24,11 @@ Namespace Global.DB.BaseSql.DAT
 
         Friend Shared Function GetDT(ByVal parSql As String, ByVal parSqlCm As SqlCommand, ByVal parTrans As SqlTransaction, ByVal parSqlCn As SqlConnection, ByVal ParamArray parPars() As Object) As DataTable
             Dim objDT As New DataTable
-            Dim objCm As SqlCommand = NewCommand(parSql, parSqlCm, parTrans, parSqlCn, parPars)
-            Dim bolOwnConn As Boolean = objCm.Connection.State <> ConnectionState.Open
 
-            If bolOwnConn Then objCm.Connection.Open()
-            Try
-                Using objDA As New SqlDataAdapter(objCm)
-                    objDA.Fill(objDT)
-                End Using
-            Finally
-                If bolOwnConn Then objCm.Connection.Close()
-            End Try
+            ' Fill opens a closed connection and closes it again.
+            Using objDA As New SqlDataAdapter(NewCommand(parSql, parSqlCm, parTrans, parSqlCn, parPars))
+                objDA.Fill(objDT)
+            End Using
             Return objDT
         End Function
 
@@ -412,13 +406,12 @@ Namespace Global.DB.LSBAct.DAT
                                            Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parTrans As SqlTransaction = Nothing) As DataTable
             Dim strSql As String = parSelect & " FROM codOutlayCode A WHERE A.codCodeVer = @codCodeVer"
 
-            If parOutlayYear > 0 Then strSql = strSql.Replace("@codCodeVer", "@oulYear")
             If parDate & "" <> "" Then strSql = strSql & " AND (A.oulStopDate IS NULL OR A.oulStopDate >= @stopDate)"
             If parOutlayCode & "" <> "" Then strSql = strSql & " AND A.oulOutlayCode LIKE @oulOutlayCode"
             If parLevel > 0 Then strSql = strSql & " AND A.oulLevel = @oulLevel"
             strSql = strSql & parWhere
             If parSortFlag Then strSql = strSql & " ORDER BY 1"
-            Return BaseSql.DAT.DBFun.GetDT(strSql, parSqlCm, parTrans, parSqlCn, "@codCodeVer", parCodeVer, "@oulYear", parOutlayYear, "@stopDate", BaseSql.DAT.DBFun.DateOrNull(parDate), _
+            Return BaseSql.DAT.DBFun.GetDT(strSql, parSqlCm, parTrans, parSqlCn, "@codCodeVer", IIf(parOutlayYear > 0, parOutlayYear, parCodeVer), "@stopDate", BaseSql.DAT.DBFun.DateOrNull(parDate), _
                                            "@oulOutlayCode", parOutlayCode & "%", "@oulLevel", parLevel)
         End Function
 
