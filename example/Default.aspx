@@ -3,7 +3,24 @@
 <%@ Register TagPrefix="uc" TagName="ActPayVisa1" Src="~/ActPayVisa1.ascx" %>
 <!DOCTYPE html>
 <html>
-<head><meta charset="utf-8" /><title>支付沖銷明細</title></head>
+<head><meta charset="utf-8" /><title>支付沖銷明細</title>
+<script type="text/javascript">
+    // 結案: the grid row's adjustment is its available amount less the detail amounts it owns.
+    function GetAutoAdjMoney(objCbx, intGridIdx) {
+        var objRow = objCbx.closest('tr'), objAdj = objRow.querySelector('input[name$="$TBdgAdjustMoney"]');
+        var fnVal = function (strX) { return parseFloat((strX || '').replace(/,/g, '')) || 0; };
+        if (!objCbx.checked) { objAdj.value = ''; return; }
+        var dbMoney = fnVal(objRow.querySelector('input[name$="$TBdgAcvMoney"]').value);
+        document.querySelectorAll('input[myparentindex="' + intGridIdx + '"][name$="$TBdlAcvMoney"]').forEach(function (objTb) { dbMoney -= fnVal(objTb.value); });
+        objAdj.value = (Math.round(dbMoney * 100) / 100).toLocaleString('en-US');
+    }
+    function fnCallPhraseDialog(strId) {
+        // Stand-in for the larger program's phrase picker: the browser's prompt, prefilled with the box's text.
+        var objTb = document.getElementById(strId), strX = prompt('片語', objTb.value);
+        if (strX !== null) { objTb.value = strX; }
+    }
+</script>
+</head>
 <body>
 <form id="form1" runat="server">
     <p>
