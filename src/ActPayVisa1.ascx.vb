@@ -161,7 +161,7 @@ Partial Public Class UCActPayVisa1
                 End If
             Next
             If bolExchNoFlag Then
-                If (strCtrlUserLevel & "" <> "" OrElse strCtrlUserLevel < 2) Then
+                If (strCtrlUserLevel & "" <> "" AndAlso strCtrlUserLevel < 2) Then
                     bolEditFlag = True
                 Else
                     bolEditFlag = False
@@ -2251,10 +2251,11 @@ Partial Public Class UCActPayVisa1
                             objDr.Item("acvNo1") = strAry(4)
                             objDr.Item("acmNo2") = strAry(5)
                             objDr.Item("acvNo2") = strAry(6)
-                            ' acpPayYear is the control's year and acpPayNo the control's payment
-                            ' number. acpPayNo1 is the control's, as in SaveList1Data, and acvSubNo1
-                            ' is the third part of LBdlNo, so the row matches its detail row.
-                            objDr.Item("acpPayYear") = intCtrlDefYear
+                            ' acpPayYear and acpPayNo are the control's payment year and number,
+                            ' which every grid row carries. acpPayNo1 is the control's, as in
+                            ' SaveList1Data, and acvSubNo1 is the third part of LBdlNo, so the row
+                            ' matches its detail row.
+                            objDr.Item("acpPayYear") = intCtrlAcpPayYear
                             objDr.Item("acpPayNo") = intCtrlAcpPayNo
                             objDr.Item("acvSubNo") = strAry(9)
                             objDr.Item("acpPayNo1") = intCtrlAcpPayNo1
@@ -2332,8 +2333,8 @@ Partial Public Class UCActPayVisa1
             If strOulCode <> "" Then
 
                 If strOulCode.IndexOf(":") > 0 Then
-                    strOulCode = Left(strOulCode.Split(":")(1), 2)
                     intOutlayBgtYear = CInt(strOulCode.Split(":")(0))
+                    strOulCode = Left(strOulCode.Split(":")(1), 2)
                 Else
                     strOulCode = Left(strOulCode, 2)
                 End If
@@ -2596,8 +2597,7 @@ Partial Public Class UCActPayVisa1
             ' Every detail and GBA row for the control's current record keys is removed, not just
             ' the rows on screen.
             DB.OffSet.DAT.DML.DeleteActPayVisa1Data(intCtrlDefYear, intCtrlAcmNo, intCtrlAcpPayYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
-            ' The GBA delete takes the control's year in the pay-year position.
-            DB.OffSet.DAT.DML.DeleteActPayVisa1GBAData(intCtrlDefYear, intCtrlAcmNo, intCtrlDefYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
+            DB.OffSet.DAT.DML.DeleteActPayVisa1GBAData(intCtrlDefYear, intCtrlAcmNo, intCtrlAcpPayYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, intCtrlAcmNo1, parSqlCm, parTrans, parSqlCn)
 
             If bolConnFlag Then parTrans.Commit()
             Return "Y"
@@ -2612,7 +2612,7 @@ Partial Public Class UCActPayVisa1
             End If
         Finally
             ' Objects are disposed only when no transaction came in.
-            If parTrans Is Nothing Then
+            If bolConnFlag Then
                 parSqlCm.Dispose()
                 parSqlCn.Close() : parSqlCn.Dispose()
             End If
@@ -2644,7 +2644,7 @@ Partial Public Class UCActPayVisa1
                 Throw ex
             End If
         Finally
-            If parTrans Is Nothing Then
+            If bolConnFlag Then
                 parSqlCm.Dispose()
                 parSqlCn.Close() : parSqlCn.Dispose()
             End If

@@ -9,6 +9,8 @@ Public Class OffSetJobTests
     Private Const conRow1 As String = "DataGrid2$ctl01$"
     Private Const conRow2 As String = "DataGrid2$ctl02$"
     Private Const conDetail1 As String = conRow1 & "DataList1$ctl00$"
+    ' Record 4's one line is paid in year 116; payment 2 has offset 100 of it, with a GBA row (seed).
+    Private Shared ReadOnly strRecord4() As String = {"TBAcmNo", "4", "TBAcmNoPrv", "4", "TBPayYear", "116", "TBWordNum", "W004"}
 
     <Fact>
     Public Sub View_ShowsSavedDetailsAndGbaRowsReadOnly()
@@ -52,6 +54,8 @@ Public Class OffSetJobTests
         objPage.Post(conDetail1 & "BtnGBA")
         Assert.Equal("GBA", objPage.Value(conDetail1 & "BtnGBA"))
         Assert.False(objPage.Has(conDetail1 & "DataList2$ctl00$DDLdl2Plan"))
+        objPage = WebPage.Open().Post(Nothing, strRecord4).Post("BtnAdd").Post(conDetail1 & "BtnGBA")
+        Assert.Equal("刪除", objPage.Value(conDetail1 & "BtnGBA"))
     End Sub
 
     <Fact>
@@ -82,6 +86,10 @@ Public Class OffSetJobTests
         Assert.Equal("600", objPage.Value(conRow1 & "TBdgAcvMoney"))
         Assert.Equal("400", objPage.Value(conDetail1 & "TBdlAcvMoney"))
         Assert.False(objPage.Has(conRow1 & "DataList1$ctl01$TBdlAcvMoney"))
+        objPage = WebPage.Open().Post(Nothing, strRecord4).Post(Nothing, "DDLAcpPayNo1", "2").Post("BtnEdit")
+        objPage.Post("BtnSave", conDetail1 & "TBdlAcvMoney", "150")
+        Assert.Equal("save", objPage.Text("LBStatus"))
+        Assert.Equal("116:P02", WebPage.Scalar("SELECT acpPayYear || ':' || acvPlanCode FROM ActPayVisa1GBA WHERE acmNo = 4"))
     End Sub
 
     <Fact>
@@ -90,7 +98,9 @@ Public Class OffSetJobTests
 
         Assert.Equal("1,000", objPage.Value(conRow1 & "TBdgAcvMoney"))
         Assert.False(objPage.Has(conDetail1 & "TBdlAcvMoney"))
-        Assert.Equal("0", WebPage.Scalar("SELECT COUNT(*) FROM ActPayVisa1GBA WHERE acpPayNo1 = 2"))
+        Assert.Equal("0", WebPage.Scalar("SELECT COUNT(*) FROM ActPayVisa1GBA WHERE acmNo = 1 AND acpPayNo1 = 2"))
+        WebPage.Open().Post(Nothing, strRecord4).Post(Nothing, "DDLAcpPayNo1", "2").Post("BtnDelete")
+        Assert.Equal("0", WebPage.Scalar("SELECT COUNT(*) FROM ActPayVisa1GBA WHERE acmNo = 4"))
     End Sub
 
     <Fact>
