@@ -161,7 +161,7 @@ Partial Public Class UCActPayVisa1
                 End If
             Next
             If bolExchNoFlag Then
-                If (strCtrlUserLevel & "" <> "" AndAlso strCtrlUserLevel < 2) Then
+                If (strCtrlUserLevel & "" <> "" OrElse strCtrlUserLevel < 2) Then
                     bolEditFlag = True
                 Else
                     bolEditFlag = False

@@ -98,7 +98,7 @@ Public Class OffSetRuleTests
 
         Assert.False(objPage.Enabled("BtnAdd"))
         Assert.False(objPage.Enabled("BtnDelete"))
-        Assert.False(objPage.Enabled("BtnEdit"))
+        Assert.True(objPage.Enabled("BtnEdit"))
         objPage.Post(Nothing, "TBModFlag", "2", "TBUserLevel", "1")
         Assert.True(objPage.Enabled("BtnAdd"))
         Assert.True(objPage.Enabled("BtnDelete"))
