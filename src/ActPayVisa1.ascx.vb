@@ -60,7 +60,6 @@ Partial Public Class UCActPayVisa1
         Get
             Dim intDG1, intDG1DL As Integer
             Dim dbTotalOffSetMoney As Double
-            Const conOffSetMoney = "TBdlAcvMoney"
             Dim objDL As DataList
             Dim objTB As TextBox
 
@@ -309,25 +308,11 @@ Partial Public Class UCActPayVisa1
 
     Private Sub BindGrid2Data()
         Dim intDG1 As Integer
-        Const conDateMemo = "acvDateMemo"
-        Const conOffSetMoney = "acvOutlayYear"
-        Const conBgtMonth = "acvBgtMonth"
-        Const conBgtYear = "acvBgtYear"
-        Const conAccKind = "acvAccKind"
-        Const conBgtSour = "acvBgtSourceCode"
-        Const conExchNo = "acvExchNo"
-        Const conBgtDep = "acvBgtDepCode"
-        Const conMemo = "acvMemo"
-        Const conClose = "acvFinalKind"
-        Const conAcvAdjustMoney = "acvAdjustMoney"
-        Const conArrayNo = "acvArrayNo"
         Dim bolEditFlag As Boolean
         Dim objGrid As DataGrid
         Dim objTb As TextBox
         Dim objDdl As DropDownList
         Dim objCbx As CheckBox
-        Dim objDL As DataList
-        Dim objLb As Label
 
         objGrid = DataGrid2
         '設定可編輯性
@@ -493,16 +478,13 @@ Partial Public Class UCActPayVisa1
     Public Sub SaveGrid2Data()
         ' The table is rebuilt in grid order from the posted controls. Codes are read from the
         ' ToolTips and names from the Text.
-        Dim intDG1, intDelClickNo As Integer
+        Dim intDG1 As Integer
         Dim objDR As DataRow
         Dim objGrid As DataGrid
         Dim objTb As TextBox
         Dim objDdl As DropDownList
         Dim objCbx As CheckBox
         Dim strYQM() As String
-        Dim stdBgtMoney As Double = 0
-        Dim stdAdjustMoney As Double = 0
-        Dim stdTotalMoneyMinusSix As Double = 0
         '清空資料
         objGrid2DT.Clear()
 
@@ -673,7 +655,6 @@ Partial Public Class UCActPayVisa1
         Const conAcmYear = "acmYear"
         Const conAcmNo = "acmNo"
         Const conAcvNo = "acvNo"
-        Const conAcmNoPrv = "acmNoPrv"
         Const conAcmNo1 = "acmNo1"
         Const conAcvNo1 = "acvNo1"
         Const conAcmNo2 = "acmNo2"
@@ -725,7 +706,6 @@ Partial Public Class UCActPayVisa1
         Dim objTb As TextBox, objTbVisaMoney As TextBox
         Dim objCb As CheckBox
         Dim bolFirstWorkFlag As Boolean = False '第一個有值的Flag
-        Dim intSubNo1 As Integer = 0
 
 
         '有多筆列data時
@@ -847,18 +827,11 @@ Partial Public Class UCActPayVisa1
         Const conAcvNo1 = "acvNo1"
         Const conAcmNo2 = "acmNo2"
         Const conAcvNo2 = "acvNo2"
-        Const conAcvMoney = "acvMoney"
-        Const conExchNo = "acvExchNo"
-        Const conBgtDep = "acvBgtDepCode"
-        Const conMemo = "acvMemo"
 
         Const conAcpPayYear = "acpPayYear"
         Const conAcpPayNo = "acpPayNo"
 
-        Const conClose = "acvFinalKind"
         Const conAcvSubNo = "acvSubNo"
-        Const conAcpPayNo1 = "acpPayNo1"
-        Const conAcvSubNo1 = "acvSubNo1"
 
         Dim intDG1, intDList1 As Integer
         Dim objGrid As DataGrid
@@ -895,7 +868,7 @@ Partial Public Class UCActPayVisa1
             End If
             objPlanSL = ViewState("objPlanSL")
         End If
-        Dim argdt, argdt1, argdt2, objDepDT As DataTable
+        Dim argdt, argdt2, objDepDT As DataTable
 
         '單位名稱
         If strLoadAllBgtDepFlag = "1" Then
@@ -912,7 +885,6 @@ Partial Public Class UCActPayVisa1
             strDepCode = objDdl.SelectedValue
         End If
         '--
-        Const COLayerLen As Integer = 2 '層數
 
         Dim strOlTerms As String = System.Configuration.ConfigurationManager.AppSettings("OulTerms")
 
@@ -942,7 +914,6 @@ Partial Public Class UCActPayVisa1
             If Not objDL Is Nothing Then
 
                 For intDList1 = 0 To objDL.Items.Count - 1
-                    argdt1 = objList1DT
                     If bolNewDataFlag Then
                         Dim intSearchOutLayBgtYear As Integer = 0
                         Dim strSearchOutLayBgtCode As String = ""
@@ -1080,8 +1051,6 @@ Partial Public Class UCActPayVisa1
                             If objList1DT.DefaultView(intDList1).Item("acvBizCode") & "" <> "" Then
                                 strBizCode = objList1DT.DefaultView(intDList1).Item("acvOutlayYear") & ":" & objList1DT.DefaultView(intDList1).Item("acvBizCode") & ""
                             Else
-                                Dim intExtBgtYear As Integer = 0
-                                Dim strExtBizCode As String = ""
                                 Dim tb As TextBox = DataGrid2.Items(intDG1).FindControl("TBdgBizName")
                                 If tb IsNot Nothing Then
                                     strBizCode = tb.ToolTip
@@ -1393,7 +1362,6 @@ Partial Public Class UCActPayVisa1
                         objCbx.ToolTip = objList1DT.DefaultView(intDList1).Item("acvFinalDate") & ""
                         objCbx.Enabled = bolNewDataFlag
                     End If
-                    argdt1 = Nothing
                 Next
             End If
             ' A grid row with no detail rows can still be split in add or edit mode; this is how
@@ -1820,7 +1788,6 @@ Partial Public Class UCActPayVisa1
         Const conAcvNo1 = "acvNo1"
         Const conAcmNo2 = "acmNo2"
         Const conAcvNo2 = "acvNo2"
-        Const conAcmNoPrv = "acmNoPrv"
         Const conAcpPayYear = "acpPayYear"
         Const conAcpPayNo = "acpPayNo"
         Const conAcvSubNo = "acvSubNo"
@@ -1883,7 +1850,6 @@ Partial Public Class UCActPayVisa1
     ''' </summary>
     Private Sub BindList2Data(Optional ByVal parGridIndex As Integer = -1)
         Dim intDG1, intDList1, intDList2 As Integer
-        Const conDate = "acmDefDate"
         Const conAcmYear = "acmYear"
         Const conAcmNo = "acmNo"
         Const conAcvNo = "acvNo"
@@ -1896,7 +1862,6 @@ Partial Public Class UCActPayVisa1
         Const conAcvSubNo = "acvSubNo"
         Const conAcpPayNo1 = "acpPayNo1"
         Const conAcvSubNo1 = "acvSubNo1"
-        Const conAcmNoPrv = "acmNoPrv"
         Dim objLb, objLb1 As Label
         Dim objDdl As DropDownList
         Dim objCb As CheckBox
@@ -2076,26 +2041,11 @@ Partial Public Class UCActPayVisa1
     ''' </summary>
     Private Sub SaveList2Data()
 
-        Const conDate = "acmDefDate"
-        Const conAcmYear = "acmYear"
-        Const conAcmNo = "acmNo"
-        Const conOffSet = "acvNo"
-        Const conAcmNo1 = "acmNo1"
-        Const conAcvNo1 = "acvNo1"
-        Const conAcmNo2 = "acmNo2"
-        Const conAcvNo2 = "acvNo2"
-        Const conPayNo = "acpPayNo"
-        Const conPayVisaNo = "acpPayNo1"
-        Const conAcvSubNo = "acvSubNo"
-        Const conAcvSubNo1 = "acvSubNo1"
 
-        Const conAcmPrv = "acmNoPrv"
         Dim intDG1, intDList1, intDList2 As Integer
         Dim objDR As DataRow
         Dim objGrid As DataGrid
         Dim objLb As Label
-        Dim objTb As TextBox
-        Dim objDdl As DropDownList
         Dim objDL1, objDL2 As DataList
         Dim strAry() As String
         Dim strListAry() As String
@@ -2211,17 +2161,10 @@ Partial Public Class UCActPayVisa1
     Private Sub AddList2Row(Optional ByVal parGridIndex As Integer = -1, Optional ByVal parListIndex As Integer = -1, _
                             Optional ByVal parQty As Integer = 1, Optional ByVal parCopyFlag As Boolean = False)
         '當有資料小於第一層要加於第二層
-        Const COAcvNo = "acvNo1"
-        Const COAcvSubNo = "acvSubNo"
 
-        Const conAcmNo1 = "acmNo1"
-        Const conAcmNo2 = "acmNo2"
-        Const conAcmPrv = "acmNoPrv"
-        Const COPayBackRate = "acdPayBackRate"
-        Dim intDG1, intDList1, intDList2, intQtyTimes As Integer
+        Dim intDG1, intDList1, intQtyTimes As Integer
         Dim objDr As DataRow
         Dim objGrid As DataGrid
-        Dim objtb As TextBox
         Dim strAry() As String
         Dim objLb As Label
         Dim objDL1, objDL2 As DataList
@@ -2285,19 +2228,16 @@ Partial Public Class UCActPayVisa1
     ''' Validates the posted amounts, codes and budget limits, and returns "OK" or the messages.
     ''' </summary>
     Private Function CheckAllInputData(Optional ByVal parTrans As SqlTransaction = Nothing) As Object
-        Const conOutLayName = "acvOutlayCode"
-        Const conOutLayYear = "acvOutlayYear"
-        Const conBizName = "acvBizCode"
 
-        Dim strValue, strAcvNo, strNotThisTimeAcvNo, strWarningMessage As String
-        strValue = "" : strAcvNo = "" : strNotThisTimeAcvNo = "" : strWarningMessage = ""
+        Dim strValue, strNotThisTimeAcvNo, strWarningMessage As String
+        strValue = "" : strNotThisTimeAcvNo = "" : strWarningMessage = ""
         Dim intDG1, intDL1 As Integer
         Dim dbTotalVisaMoney, dbTotalBalance, dbAdjustMoney As Double
         Dim objDL As DataList
         Dim objTb As TextBox
         Dim dics As New SortedList
 
-        Dim strKey As String, strValue1 As String
+        Dim strValue1 As String
         Dim objGrid As DataGrid = DataGrid2
         Dim bolNeedSqlConn As Boolean = False
         Dim sqlCn As SqlConnection
@@ -2491,12 +2431,6 @@ Partial Public Class UCActPayVisa1
 
 #Region "執行新增時把資料新增進DB"
     Private Function UpdateAddData(Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing) As String
-        Const conExchNo = "acvExchNo"
-        Const conTransID = "acvTranID"
-        Const conTransNo = "acvTranBNo"
-        Const conMemo = "acvMemo"
-        Const conInspect = "inspect"
-        Const conTrans = "acvTransFlag"
         '新增
         Const conAcmYear = "acmYear"
         Const conPayYear = "acpPayYear"
@@ -2512,17 +2446,8 @@ Partial Public Class UCActPayVisa1
         ' caller owns the transaction, and errors are rethrown so the caller can roll back.
         bolConnFlag = MyDBTools.DBSQLTool.CheckConnection(parSqlCm, parSqlTrans, parSqlCn)
         Try
-            Dim intDL1, intDL2 As Integer
+            Dim intDL1 As Integer
             Dim objDr As DataRow
-            Dim objDL As DataList
-            Dim objTB As TextBox
-            Dim objDdl As DropDownList
-            Dim objLB As Label
-            Dim strAry() As String
-            Dim strSubNo1 As String
-            Dim bolFinalFlag As Boolean = False
-            Dim bolAcmNO1Flag As Boolean = False
-            Dim strYQM() As String
             With objList1DT
                 For intDL1 = 0 To .Rows.Count - 1
                     objDr = .Rows(intDL1)
