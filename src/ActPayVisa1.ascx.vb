@@ -484,7 +484,7 @@ Partial Public Class UCActPayVisa1
         Dim objTb As TextBox
         Dim objDdl As DropDownList
         Dim objCbx As CheckBox
-        Dim strYQM() As String
+        Dim strKeyAry() As String
         '清空資料
         objGrid2DT.Clear()
 
@@ -495,17 +495,17 @@ Partial Public Class UCActPayVisa1
             If Not CType(objGrid.Items(intDG1).FindControl("LBdgAcvNo"), Label) Is Nothing Then
                 With CType(objGrid.Items(intDG1).FindControl("LBdgAcvNo"), Label)
                     ' Split by position according to the key layout written in BindGrid2Data.
-                    strYQM = .ToolTip.Split(CChar(":"))
-                    objDR.Item("acmYear") = strYQM(0)
-                    objDR.Item("acmNo") = strYQM(1)
-                    objDR.Item("acvNo") = strYQM(2)
-                    objDR.Item("acmNo1") = strYQM(3)
-                    objDR.Item("acvNo1") = strYQM(4)
-                    objDR.Item("acmNo2") = strYQM(5)
-                    objDR.Item("acvNo2") = strYQM(6)
-                    objDR.Item("acpPayYear") = strYQM(7)
-                    objDR.Item("acpPayNo") = strYQM(8)
-                    objDR.Item("acvSubNo") = strYQM(9)
+                    strKeyAry = .ToolTip.Split(CChar(":"))
+                    objDR.Item("acmYear") = strKeyAry(0)
+                    objDR.Item("acmNo") = strKeyAry(1)
+                    objDR.Item("acvNo") = strKeyAry(2)
+                    objDR.Item("acmNo1") = strKeyAry(3)
+                    objDR.Item("acvNo1") = strKeyAry(4)
+                    objDR.Item("acmNo2") = strKeyAry(5)
+                    objDR.Item("acvNo2") = strKeyAry(6)
+                    objDR.Item("acpPayYear") = strKeyAry(7)
+                    objDR.Item("acpPayNo") = strKeyAry(8)
+                    objDR.Item("acvSubNo") = strKeyAry(9)
 
 
                 End With
@@ -700,7 +700,7 @@ Partial Public Class UCActPayVisa1
         '當有資料小於第一層要加於第二層
         Dim intDG1, intQtyTimes As Integer
         Dim objDr As DataRow
-        Dim arrAcmYear, arrAcmNo, arrAcvNo, arrAcmNo1, arrAcvNo1, arrAcmNo2, arrAcvNo2, arrAcpPayYear, arrAcpPayNo, arrAcvSubNo As Integer
+        Dim intAcmYear, intAcmNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo As Integer
         Dim strAry() As String
         Dim objLb As Label
         Dim objTb As TextBox, objTbVisaMoney As TextBox
@@ -722,17 +722,17 @@ Partial Public Class UCActPayVisa1
                 If Val(objTbVisaMoney.Text) > 0 OrElse parAddZeroData Then
                     If Not objLb Is Nothing Then
                         strAry = objLb.ToolTip.Split(":")
-                        arrAcmYear = CInt(strAry(0))
-                        arrAcmNo = CInt(strAry(1))
-                        arrAcvNo = CInt(strAry(2))
-                        arrAcmNo1 = CInt(strAry(3))
-                        arrAcvNo1 = CInt(strAry(4))
-                        arrAcmNo2 = CInt(strAry(5))
-                        arrAcvNo2 = CInt(strAry(6))
+                        intAcmYear = CInt(strAry(0))
+                        intAcmNo = CInt(strAry(1))
+                        intAcvNo = CInt(strAry(2))
+                        intAcmNo1 = CInt(strAry(3))
+                        intAcvNo1 = CInt(strAry(4))
+                        intAcmNo2 = CInt(strAry(5))
+                        intAcvNo2 = CInt(strAry(6))
 
-                        arrAcpPayYear = CInt(strAry(7))
-                        arrAcpPayNo = CInt(strAry(8))
-                        arrAcvSubNo = CInt(strAry(9))
+                        intAcpPayYear = CInt(strAry(7))
+                        intAcpPayNo = CInt(strAry(8))
+                        intAcvSubNo = CInt(strAry(9))
                         For intQtyTimes = 1 To parQty
                             objDr = objList1DT.NewRow()
                             objDr.Item("acmYear") = strAry(0)
@@ -743,9 +743,9 @@ Partial Public Class UCActPayVisa1
                             objDr.Item("acmNo2") = strAry(5)
                             objDr.Item("acvNo2") = strAry(6)
 
-                            objDr.Item("acpPayYear") = arrAcpPayYear
-                            objDr.Item("acpPayNo") = arrAcpPayNo
-                            objDr.Item("acvSubNo") = arrAcvSubNo
+                            objDr.Item("acpPayYear") = intAcpPayYear
+                            objDr.Item("acpPayNo") = intAcpPayNo
+                            objDr.Item("acvSubNo") = intAcvSubNo
                             ' The new acvSubNo1 is one more than the largest value visible in
                             ' DefaultView, which is the whole table unless a RowFilter is still
                             ' set. Example: existing 1, 2 and 5 give 6. With parQty 2 the rows get
@@ -847,7 +847,7 @@ Partial Public Class UCActPayVisa1
         Dim strStopDateValue As String
         Dim dbTotalBgtMoney, dbOneTotalBgtMoney As Double
         Dim strDepCode As String = ""
-        Dim intAliasNo As Integer = 0
+        Dim intPlanYear As Integer = 0
         Dim strNewKey As String = ""
         Dim objOulSL, objPlanSL As SortedList
         Dim bolNewDataFlag As Boolean
@@ -868,7 +868,7 @@ Partial Public Class UCActPayVisa1
             End If
             objPlanSL = ViewState("objPlanSL")
         End If
-        Dim argdt, argdt2, objDepDT As DataTable
+        Dim objDT, objOulDT, objDepDT As DataTable
 
         '單位名稱
         If strLoadAllBgtDepFlag = "1" Then
@@ -926,7 +926,7 @@ Partial Public Class UCActPayVisa1
                                 End If
                             End If
                         End If
-                        argdt = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intCtrlDefYear, Nothing, Nothing, strStopDateValue, Nothing, ":", False, 1, Nothing, Nothing, False, False)
+                        objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intCtrlDefYear, Nothing, Nothing, strStopDateValue, Nothing, ":", False, 1, Nothing, Nothing, False, False)
 
                         intSearchOutLayBgtYear = 0
                         strSearchOutLayBgtCode = ""
@@ -940,7 +940,7 @@ Partial Public Class UCActPayVisa1
                             End If
                         End If
 
-                        argdt2 = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intSearchOutLayBgtYear, strDepCode, strSearchOutLayBgtCode, Nothing, strStopDateValue, Nothing, ":", False, 1, Nothing, Nothing)
+                        objOulDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intSearchOutLayBgtYear, strDepCode, strSearchOutLayBgtCode, Nothing, strStopDateValue, Nothing, ":", False, 1, Nothing, Nothing)
                     End If
 
                     ' This flag marks a row that already has a voucher or transfer number. For a
@@ -1042,10 +1042,10 @@ Partial Public Class UCActPayVisa1
                                     End If
                                 End If
                             End If
-                            Dim objBizjdt As DataTable
+                            Dim objBizDT As DataTable
 
-                            objBizjdt = DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, intSearchOutLayBgtYear, Nothing, strDepCode, strStopDateValue)
-                            WebDDListFun.SetItems(objDdl, objBizjdt, Nothing, Nothing, False, True)
+                            objBizDT = DB.LSBAct.DAT.BaseCodeDT.GetDepBizDT(Nothing, intSearchOutLayBgtYear, Nothing, strDepCode, strStopDateValue)
+                            WebDDListFun.SetItems(objDdl, objBizDT, Nothing, Nothing, False, True)
 
                             Dim strBizCode As String
                             If objList1DT.DefaultView(intDList1).Item("acvBizCode") & "" <> "" Then
@@ -1105,22 +1105,22 @@ Partial Public Class UCActPayVisa1
                             ' tables are serialized into the page and come back on each postback.
                             ' The key must be built the same way here and where it is stored and
                             ' read back, including the space before the last underscore.
-                            If objPlanSL("PlanDT_" & strDepCode & " _" & intAliasNo) Is Nothing Then
+                            If objPlanSL("PlanDT_" & strDepCode & " _" & intPlanYear) Is Nothing Then
                                 ' After more than ten cached entries, a new lookup is fetched but
                                 ' not stored, which keeps the page size bounded.
                                 If objPlanSL.Count > 10 Then
-                                    argdt = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intSearchOutLayBgtYear, strDepCode, Nothing, strStopDateValue, Nothing, ":", False, 1, " A.plnCategory Like '%_2'", Nothing, False, True)
+                                    objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intSearchOutLayBgtYear, strDepCode, Nothing, strStopDateValue, Nothing, ":", False, 1, " A.plnCategory Like '%_2'", Nothing, False, True)
                                 Else
-                                    argdt = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intSearchOutLayBgtYear, strDepCode, Nothing, strStopDateValue, Nothing, ":", False, 1, " A.plnCategory Like '%_2'", Nothing, False, True)
-                                    objPlanSL("PlanDT_" & strDepCode & " _" & intAliasNo) = argdt
+                                    objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanDT(Nothing, intSearchOutLayBgtYear, strDepCode, Nothing, strStopDateValue, Nothing, ":", False, 1, " A.plnCategory Like '%_2'", Nothing, False, True)
+                                    objPlanSL("PlanDT_" & strDepCode & " _" & intPlanYear) = objDT
 
                                 End If
                             Else
-                                argdt = DirectCast(objPlanSL("PlanDT_" & strDepCode & " _" & intAliasNo), DataTable)
+                                objDT = DirectCast(objPlanSL("PlanDT_" & strDepCode & " _" & intPlanYear), DataTable)
                             End If
 
 
-                            WebDDListFun.SetItems(objDdl, argdt, Nothing, Nothing, False, True)
+                            WebDDListFun.SetItems(objDdl, objDT, Nothing, Nothing, False, True)
 
                             Dim strBindPlancode As String
                             If objList1DT.DefaultView(intDList1).Item("acvPlanCode") & "" = "" Then
@@ -1162,14 +1162,14 @@ Partial Public Class UCActPayVisa1
                         End If
 
                         ' The plan's selected value has the form "year:code". The year becomes
-                        ' intAliasNo and the code becomes strNewKey, which the outlay lookup just
+                        ' intPlanYear and the code becomes strNewKey, which the outlay lookup just
                         ' below uses. A value without a colon is used whole as the key and leaves
-                        ' intAliasNo from the earlier row.
+                        ' intPlanYear from the earlier row.
                         strNewKey = objDdl.SelectedValue
 
                         If strNewKey.IndexOf(":") > 0 Then
 
-                            intAliasNo = strNewKey.Split(":")(0)
+                            intPlanYear = strNewKey.Split(":")(0)
                             strNewKey = strNewKey.Split(":")(1)
                         End If
 
@@ -1192,23 +1192,23 @@ Partial Public Class UCActPayVisa1
                                 End If
                             End If
 
-                            If objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo) Is Nothing Then
+                            If objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear) Is Nothing Then
                                 ' The outlay cache follows the same rule as the plan cache: beyond
                                 ' ten entries, lists are fetched every time and not stored.
                                 If objOulSL.Count > 10 Then
 
-                                    argdt = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intAliasNo, strDepCode, strNewKey, Nothing, strStopDateValue, Nothing, ":", False, 1, strOlTerms, Nothing)
-                                    WebDDListFun.SetItems(objDdl, argdt, "......", Nothing, False, True)
+                                    objDT = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strNewKey, Nothing, strStopDateValue, Nothing, ":", False, 1, strOlTerms, Nothing)
+                                    WebDDListFun.SetItems(objDdl, objDT, "......", Nothing, False, True)
                                 Else
-                                    objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo) = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intAliasNo, strDepCode, strNewKey, Nothing, strStopDateValue, Nothing, ":", False, 1, strOlTerms, Nothing)
-                                    argdt = objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo)
-                                    WebDDListFun.SetItems(objDdl, argdt, "......", Nothing, False, True)
-                                    objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo) = argdt
+                                    objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear) = DB.LSBAct.DAT.BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", intPlanYear, strDepCode, strNewKey, Nothing, strStopDateValue, Nothing, ":", False, 1, strOlTerms, Nothing)
+                                    objDT = objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear)
+                                    WebDDListFun.SetItems(objDdl, objDT, "......", Nothing, False, True)
+                                    objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear) = objDT
                                 End If
                             Else
-                                argdt = objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo)
-                                WebDDListFun.SetItems(objDdl, argdt, "......", Nothing, False, True)
-                                objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intAliasNo) = argdt
+                                objDT = objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear)
+                                WebDDListFun.SetItems(objDdl, objDT, "......", Nothing, False, True)
+                                objOulSL("OutlayDT_" & strNewKey & "_" & strDepCode & "_" & intPlanYear) = objDT
                             End If
                             Dim strBindOutlaycode As String = ""
                             If objList1DT.DefaultView(intDList1).Item("acvOutlayCode") & "" <> "" Then
@@ -1651,9 +1651,9 @@ Partial Public Class UCActPayVisa1
             objTb.Attributes.Add("MyParentIndex", CType(sender.NamingContainer, DataGridItem).ItemIndex)
         End If
 
-        Dim obLb As Label = CType(e.Item.FindControl("LBdlNo"), Label)
-        If Not obLb Is Nothing Then
-            obLb.Attributes.Add("MyParentIndex", CType(sender.NamingContainer, DataGridItem).ItemIndex)
+        Dim objLb As Label = CType(e.Item.FindControl("LBdlNo"), Label)
+        If Not objLb Is Nothing Then
+            objLb.Attributes.Add("MyParentIndex", CType(sender.NamingContainer, DataGridItem).ItemIndex)
         End If
         Dim objDdl As DropDownList = CType(e.Item.FindControl("DDLdlPlanName"), DropDownList)
         If Not objDdl Is Nothing Then
@@ -1865,7 +1865,7 @@ Partial Public Class UCActPayVisa1
         Dim objLb, objLb1 As Label
         Dim objDdl As DropDownList
         Dim objCb As CheckBox
-        Dim styAry() As String
+        Dim strKeyAry() As String
         Dim objDL1, objDL2 As DataList
         Dim strDateValue As String
         Dim cls As ListItem
@@ -1886,23 +1886,23 @@ Partial Public Class UCActPayVisa1
                 objDL1 = CType(DataGrid2.Items(intDG1).FindControl("DataList1"), DataList)
                 If Not objDL1 Is Nothing Then
                     objLb = CType(DataGrid2.Items(intDG1).FindControl("LBdgAcvNo"), Label)
-                    styAry = objLb.ToolTip.Split(":")
+                    strKeyAry = objLb.ToolTip.Split(":")
                     For intDList1 = 0 To objDL1.Items.Count - 1
                         objLb1 = CType(objDL1.Items(intDList1).FindControl("LBdlNo"), Label)
                         If Not objLb1 Is Nothing Then
                             ' Unlike LoadList2Data, this filter uses the control's acpPayNo1
                             ' rather than the one in LBdlNo.
                             Dim strFilterStr As String
-                            strFilterStr = " " & conAcmYear & " = " & styAry(0) & " And  " & _
-                                            conAcmNo & " =" & styAry(1) & " And  " & _
-                                            conAcvNo & " =" & styAry(2) & " And  " & _
-                                            conAcmNo1 & " =" & styAry(3) & " And  " & _
-                                            conAcvNo1 & " =" & styAry(4) & " And  " & _
-                                            conAcmNo2 & " =" & styAry(5) & " And  " & _
-                                            conAcvNo2 & " =" & styAry(6) & " And  " & _
-                                            conAcpPayYear & " =" & styAry(7) & " And  " & _
-                                            conAcpPayNo & " = " & styAry(8) & " And  " & _
-                                            conAcvSubNo & " =" & styAry(9) & " And  " & _
+                            strFilterStr = " " & conAcmYear & " = " & strKeyAry(0) & " And  " & _
+                                            conAcmNo & " =" & strKeyAry(1) & " And  " & _
+                                            conAcvNo & " =" & strKeyAry(2) & " And  " & _
+                                            conAcmNo1 & " =" & strKeyAry(3) & " And  " & _
+                                            conAcvNo1 & " =" & strKeyAry(4) & " And  " & _
+                                            conAcmNo2 & " =" & strKeyAry(5) & " And  " & _
+                                            conAcvNo2 & " =" & strKeyAry(6) & " And  " & _
+                                            conAcpPayYear & " =" & strKeyAry(7) & " And  " & _
+                                            conAcpPayNo & " = " & strKeyAry(8) & " And  " & _
+                                            conAcvSubNo & " =" & strKeyAry(9) & " And  " & _
                                             conAcpPayNo1 & " = " & Me.intCtrlAcpPayNo1 & " And  " & _
                                             conAcvSubNo1 & " =" & objLb1.ToolTip.Split(":")(2)
                             objList2DT.DefaultView.RowFilter = strFilterStr
@@ -1920,9 +1920,9 @@ Partial Public Class UCActPayVisa1
                                             ' holding the stored value. An empty stored name shows
                                             ' that same text.
                                             If bolEditFlag Then
-                                                Dim objOulDT As DataTable
-                                                objOulDT = DB.BasicData.DAT.BasicDataDT.GetAccKindDT(Nothing, Nothing, Nothing, Nothing, Nothing)
-                                                WebDDListFun.SetItems(objDdl, objOulDT, "同上述報支經資門", Nothing, False, True)
+                                                Dim objAccKindDT As DataTable
+                                                objAccKindDT = DB.BasicData.DAT.BasicDataDT.GetAccKindDT(Nothing, Nothing, Nothing, Nothing, Nothing)
+                                                WebDDListFun.SetItems(objDdl, objAccKindDT, "同上述報支經資門", Nothing, False, True)
                                                 objDdl.SelectedIndex = WebDDListFun.FindIdx(objDdl.Items, objList2DT.DefaultView(intDList2).Item("acvAccKind") & "", False)
                                             Else
                                                 cls = New ListItem()
@@ -1977,8 +1977,8 @@ Partial Public Class UCActPayVisa1
                                         objDdl = CType(objDL2.Items(intDList2).FindControl("DDLdl2Oul"), DropDownList)
                                         If Not objDdl Is Nothing Then
 
-                                            Dim intBgtUnit As Integer = 0
-                                            Dim strBgtUnit As String = ""
+                                            Dim intOutlayYear As Integer = 0
+                                            Dim strOutlayCode As String = ""
                                             Dim objTextBoxTmp As DropDownList = CType(objDL2.Items(intDList2).FindControl("DDLdl2Oul"), DropDownList)
 
                                             If objTextBoxTmp IsNot Nothing Then
@@ -1988,8 +1988,8 @@ Partial Public Class UCActPayVisa1
                                                 If objTextBoxTmp.SelectedValue <> "" Then
                                                     Dim strAry() As String = objTextBoxTmp.SelectedValue.Split(":")
                                                     If UBound(strAry) = 1 Then
-                                                        intBgtUnit = CInt(Val(strAry(0)))
-                                                        strBgtUnit = strAry(1)
+                                                        intOutlayYear = CInt(Val(strAry(0)))
+                                                        strOutlayCode = strAry(1)
                                                     End If
                                                 End If
                                             End If
@@ -1997,7 +1997,7 @@ Partial Public Class UCActPayVisa1
                                             If bolEditFlag Then
                                                 Dim objOulDT As DataTable
                                                 objOulDT = DB.LSBAct.DAT.BasicData.GetOutlayDT(" Select DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ",
-                                                                   intCtrlDefYear, strDateValue, strBgtUnit, intBgtUnit, Nothing, Nothing, 0, ":", True, Nothing, Nothing)
+                                                                   intCtrlDefYear, strDateValue, strOutlayCode, intOutlayYear, Nothing, Nothing, 0, ":", True, Nothing, Nothing)
                                                 WebDDListFun.SetItems(objDdl, objOulDT, "同上述報支用途別", Nothing, False, False)
                                                 objDdl.SelectedIndex = WebDDListFun.FindIdx(objDdl.Items, objList2DT.DefaultView(intDList2).Item("acvOutlayYear") & ":" & objList2DT.DefaultView(intDList2).Item("acvOutlayCode"), False)
                                             Else
@@ -2229,15 +2229,15 @@ Partial Public Class UCActPayVisa1
     ''' </summary>
     Private Function CheckAllInputData(Optional ByVal parTrans As SqlTransaction = Nothing) As Object
 
-        Dim strValue, strNotThisTimeAcvNo, strWarningMessage As String
-        strValue = "" : strNotThisTimeAcvNo = "" : strWarningMessage = ""
+        Dim strValue, strBudgetMessage, strWarningMessage As String
+        strValue = "" : strBudgetMessage = "" : strWarningMessage = ""
         Dim intDG1, intDL1 As Integer
         Dim dbTotalVisaMoney, dbTotalBalance, dbAdjustMoney As Double
         Dim objDL As DataList
         Dim objTb As TextBox
         Dim dics As New SortedList
 
-        Dim strValue1 As String
+        Dim strKey As String
         Dim objGrid As DataGrid = DataGrid2
         Dim bolNeedSqlConn As Boolean = False
         Dim sqlCn As SqlConnection
@@ -2331,13 +2331,12 @@ Partial Public Class UCActPayVisa1
                 Try
                     Dim strAcvBudgetPlanKind As String = ""
                     Dim acvBudgetPlanCode As String = ""
-                    Dim acvBudgetPlanAliasNo As String = ""
                     Dim acvBudgetPlanSourceCode As String = ""
                     Dim acvBudgetPlanAccKind As String = ""
 
                     objDDL = CType(objDL.Items(intDL1).FindControl("DDLdlPlanName"), DropDownList)
                     If objDDL IsNot Nothing Then
-                        acvBudgetPlanAliasNo = objDDL.SelectedValue
+                        acvBudgetPlanCode = objDDL.SelectedValue
                     End If
                     objDDL = CType(objDL.Items(intDL1).FindControl("DDLdlBgtSour"), DropDownList)
                     If objDDL IsNot Nothing Then
@@ -2352,13 +2351,13 @@ Partial Public Class UCActPayVisa1
                     ' kind;department. The kind part is always empty here. strDepCode comes from
                     ' the row's department dropdown, or carries over from an earlier row or
                     ' DDLBgtDep when that dropdown is absent.
-                    strValue1 = acvBudgetPlanAliasNo & ";" & strOulCode & ";" & strAcvBudgetPlanKind & ";" & acvBudgetPlanSourceCode & ";" & acvBudgetPlanAccKind & ";" & strDepCode
+                    strKey = acvBudgetPlanCode & ";" & strOulCode & ";" & strAcvBudgetPlanKind & ";" & acvBudgetPlanSourceCode & ";" & acvBudgetPlanAccKind & ";" & strDepCode
                     ' SortedList.Add throws on a duplicate key, and the Catch then adds the amount
                     ' to the existing entry. For example, rows of 300 and 200 under the same key
                     ' give one entry of 500, which the budget check below runs on.
-                    dics.Add(strValue1, Val(Replace(CType(objDL.Items(intDL1).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")))
+                    dics.Add(strKey, Val(Replace(CType(objDL.Items(intDL1).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")))
                 Catch ex As Exception
-                    dics.SetByIndex(dics.IndexOfKey(strValue1), dics.GetByIndex(dics.IndexOfKey(strValue1)) + Val(Replace(CType(objDL.Items(intDL1).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")))
+                    dics.SetByIndex(dics.IndexOfKey(strKey), dics.GetByIndex(dics.IndexOfKey(strKey)) + Val(Replace(CType(objDL.Items(intDL1).FindControl("TBdlAcvMoney"), TextBox).Text, ",", "")))
                 End Try
             Next
             dbAdjustMoney = 0
@@ -2396,13 +2395,13 @@ Partial Public Class UCActPayVisa1
         If strCheckOverBudgetFlag & "" = "1" Then
             For intDG1 = 0 To dics.Count - 1
                 Dim strOverBudgetArray() As String = dics.GetKey(intDG1).ToString().Split(";")
-                strNotThisTimeAcvNo = DB.LSBAct.DAT.CheckBudget.FrieActCheckOverPayBudget(Nothing, Nothing, -1, Date.Today.Month, intCtrlDefYear, Nothing,
+                strBudgetMessage = DB.LSBAct.DAT.CheckBudget.FrieActCheckOverPayBudget(Nothing, Nothing, -1, Date.Today.Month, intCtrlDefYear, Nothing,
                                                                                          strOverBudgetArray(0), 0, strOverBudgetArray(1), strOverBudgetArray(2),
                                                                                          strOverBudgetArray(3), strOverBudgetArray(4), strOverBudgetArray(5),
                                                                                          Nothing, 0, False, True, sqlCn, strSourceDBName, Nothing, 0, parTrans, True, strACSQLStr)
-                If strNotThisTimeAcvNo & "" <> "" AndAlso strNotThisTimeAcvNo & "" <> "OK" Then
+                If strBudgetMessage & "" <> "" AndAlso strBudgetMessage & "" <> "OK" Then
                     If strWarningMessage <> "" Then strWarningMessage = strWarningMessage & vbCrLf
-                    strWarningMessage = strWarningMessage & strNotThisTimeAcvNo
+                    strWarningMessage = strWarningMessage & strBudgetMessage
                 End If
             Next
         End If
