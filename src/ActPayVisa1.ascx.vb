@@ -174,7 +174,7 @@ Partial Public Class UCActPayVisa1
         End If
         ' Each argument carries the negation of the matching flag computed above, so a permitted
         ' action arrives as False.
-        RaiseEvent SetBtnStatusByVisaMoneyLeft(CBool(IIf(bolAddFlag, False, True)), CBool(IIf(bolEditFlag, False, True)), CBool(IIf(bolDelFlag, False, True)))
+        RaiseEvent SetBtnStatusByVisaMoneyLeft(Not bolAddFlag, Not bolEditFlag, Not bolDelFlag)
 
     End Sub
 
@@ -441,13 +441,13 @@ Partial Public Class UCActPayVisa1
                 End If
                 objCbx = CType(objGrid.Items(intDG1).FindControl("CBdgPrePayFlag"), CheckBox)
                 If Not objTb Is Nothing Then
-                    objCbx.Checked = CBool(IIf(objGrid2DT.Rows(intDG1).Item("acvPrePayFlag") & "" = "1", True, False))
+                    objCbx.Checked = (objGrid2DT.Rows(intDG1).Item("acvPrePayFlag") & "" = "1")
                     objCbx.Enabled = bolEditFlag
                 End If
 
                 objCbx = CType(objGrid.Items(intDG1).FindControl("CBdgInspect"), CheckBox)
                 If Not objCbx Is Nothing Then
-                    objCbx.Checked = CBool(IIf(objGrid2DT.Rows(intDG1).Item("inspect") & "" = "1", True, False))
+                    objCbx.Checked = (objGrid2DT.Rows(intDG1).Item("inspect") & "" = "1")
                     objCbx.Enabled = bolEditFlag
                 End If
 
@@ -1281,12 +1281,12 @@ Partial Public Class UCActPayVisa1
                     End If
                     objCbx = CType(objDL.Items(intDList1).FindControl("CBdlPrePayFlag"), CheckBox)
                     If Not objCbx Is Nothing Then
-                        objCbx.Checked = CBool(IIf(objList1DT.DefaultView(intDList1).Item("acvPrePayFlag") & "" = "1", True, False))
+                        objCbx.Checked = (objList1DT.DefaultView(intDList1).Item("acvPrePayFlag") & "" = "1")
                         objCbx.Enabled = bolNewDataFlag
                     End If
                     objCbx = CType(objDL.Items(intDList1).FindControl("CBdlInspect"), CheckBox)
                     If Not objCbx Is Nothing Then
-                        objCbx.Checked = CBool(IIf(objList1DT.DefaultView(intDList1).Item("inspect") & "" = "1", True, False))
+                        objCbx.Checked = (objList1DT.DefaultView(intDList1).Item("inspect") & "" = "1")
                         objCbx.Enabled = bolNewDataFlag
                     End If
                     objLb = CType(objDL.Items(intDList1).FindControl("LBdlExchNo"), Label)
@@ -1356,7 +1356,7 @@ Partial Public Class UCActPayVisa1
 
                     objCbx = CType(DataGrid2.Items(intDG1).FindControl("CBdgClose"), CheckBox)
                     If Not objCbx Is Nothing Then
-                        objCbx.Checked = CBool(IIf(objList1DT.DefaultView(intDList1).Item("acvFinalKind") & "" = "1", True, False))
+                        objCbx.Checked = (objList1DT.DefaultView(intDList1).Item("acvFinalKind") & "" = "1")
                         ' The ToolTip keeps the stored close date so that the save routines can
                         ' reuse it.
                         objCbx.ToolTip = objList1DT.DefaultView(intDList1).Item("acvFinalDate") & ""
@@ -1389,7 +1389,6 @@ Partial Public Class UCActPayVisa1
         Dim objDdl As DropDownList
         Dim objCbx As CheckBox
         Dim intAcmYear, intAcmNo, intAcvNo, intAcmNo1, intAcvNo1, intAcmNo2, intAcvNo2, intAcpPayYear, intAcpPayNo, intAcvSubNo As Integer
-        Dim dtTranDTime As Date
         '清空資料
         objList1DT.Clear()
 
@@ -1562,8 +1561,7 @@ Partial Public Class UCActPayVisa1
                         Else
                             ' Parsing and reformatting trims the value to whole seconds in the
                             ' same pattern BindList1Data shows.
-                            dtTranDTime = CDate(Format(CDate(Trim(Replace(objLb.Text, "&nbsp;", ""))), "yyyy/MM/dd HH:mm:ss"))
-                            objDR.Item("acvTranDTime") = dtTranDTime
+                            objDR.Item("acvTranDTime") = CDate(Format(CDate(Trim(Replace(objLb.Text, "&nbsp;", ""))), "yyyy/MM/dd HH:mm:ss"))
                         End If
                     End If
                     objLb = CType(objDL.Items(intDL1).FindControl("LBdlTranUser"), Label)
@@ -1979,14 +1977,13 @@ Partial Public Class UCActPayVisa1
 
                                             Dim intOutlayYear As Integer = 0
                                             Dim strOutlayCode As String = ""
-                                            Dim objTextBoxTmp As DropDownList = CType(objDL2.Items(intDList2).FindControl("DDLdl2Oul"), DropDownList)
 
-                                            If objTextBoxTmp IsNot Nothing Then
+                                            If objDdl IsNot Nothing Then
                                                 ' The current selection is read before the list is
                                                 ' refilled. On the first bind it is empty, which
                                                 ' gives year 0 and an empty code.
-                                                If objTextBoxTmp.SelectedValue <> "" Then
-                                                    Dim strAry() As String = objTextBoxTmp.SelectedValue.Split(":")
+                                                If objDdl.SelectedValue <> "" Then
+                                                    Dim strAry() As String = objDdl.SelectedValue.Split(":")
                                                     If UBound(strAry) = 1 Then
                                                         intOutlayYear = CInt(Val(strAry(0)))
                                                         strOutlayCode = strAry(1)
@@ -2014,7 +2011,7 @@ Partial Public Class UCActPayVisa1
                                         '業務性質別
                                         objCb = CType(objDL2.Items(intDList2).FindControl("CBdl2PayKind"), CheckBox)
                                         If Not objCb Is Nothing Then
-                                            objCb.Checked = CBool(IIf(objList2DT.DefaultView(intDList2).Item("acvPrePayFlag") & "" = "1", True, False))
+                                            objCb.Checked = (objList2DT.DefaultView(intDList2).Item("acvPrePayFlag") & "" = "1")
                                             objCb.Enabled = bolEditFlag
                                         End If
                                     Next intDList2
@@ -2477,9 +2474,7 @@ Partial Public Class UCActPayVisa1
             End With
 
             ' Every GBA row is inserted. SaveList2Data has already dropped the empty ones.
-            Dim objDT As DataTable
-            objDT = objList2DT
-            With objDT
+            With objList2DT
                 For intDL1 = 0 To .Rows.Count - 1
                     DB.OffSet.DAT.DML.InsertPayVisa1GBAData(.Rows(intDL1).Item(conAcmYear), .Rows(intDL1).Item(conAcmNo), .Rows(intDL1).Item("acvNo"),
                                             .Rows(intDL1).Item("acmNo1"), .Rows(intDL1).Item("acvNo1"), .Rows(intDL1).Item("acmNo2"), .Rows(intDL1).Item("acvNo2"),

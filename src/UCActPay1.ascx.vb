@@ -24,8 +24,7 @@ Public Class UCActPay1
         Get
             ' Appending "" turns a Nothing value into an empty string. Val then gives 0 for empty
             ' or non-numeric text and reads only leading digits, so "12a" gives 12.
-            Dim mintAcpPayNo1 As Integer = CInt(Val(DDLAcpPayNo1.SelectedValue & ""))
-            Return mintAcpPayNo1
+            Return CInt(Val(DDLAcpPayNo1.SelectedValue & ""))
         End Get
     End Property
 
