@@ -1978,16 +1978,14 @@ Partial Public Class UCActPayVisa1
                                             Dim intOutlayYear As Integer = 0
                                             Dim strOutlayCode As String = ""
 
-                                            If objDdl IsNot Nothing Then
-                                                ' The current selection is read before the list is
-                                                ' refilled. On the first bind it is empty, which
-                                                ' gives year 0 and an empty code.
-                                                If objDdl.SelectedValue <> "" Then
-                                                    Dim strAry() As String = objDdl.SelectedValue.Split(":")
-                                                    If UBound(strAry) = 1 Then
-                                                        intOutlayYear = CInt(Val(strAry(0)))
-                                                        strOutlayCode = strAry(1)
-                                                    End If
+                                            ' The current selection is read before the list is
+                                            ' refilled. On the first bind it is empty, which
+                                            ' gives year 0 and an empty code.
+                                            If objDdl.SelectedValue <> "" Then
+                                                Dim strAry() As String = objDdl.SelectedValue.Split(":")
+                                                If UBound(strAry) = 1 Then
+                                                    intOutlayYear = CInt(Val(strAry(0)))
+                                                    strOutlayCode = strAry(1)
                                                 End If
                                             End If
 
